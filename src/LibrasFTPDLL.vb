@@ -1835,7 +1835,7 @@ Public Class LibrasFTPDLL
 
   <ComVisible(True)>
   Public Function Username(usr As String) As Boolean
-    setUserName(usr)
+    Return setUserName(usr)
   End Function
 
   ''' <summary>
@@ -1853,7 +1853,7 @@ Public Class LibrasFTPDLL
 
   <ComVisible(True)>
   Public Function Password(pass As String) As Boolean
-    SetPassword(pass)
+    Return SetPassword(pass)
   End Function
 
   Public Function SetPassword(pass As String) As Boolean
@@ -1890,7 +1890,7 @@ Public Class LibrasFTPDLL
 
   <ComVisible(True)>
   Public Function Hostname(host As String) As Boolean
-    SetHostname(host)
+    Return SetHostname(host)
   End Function
 
   Public Function SetHostname(host As String) As Boolean

@@ -125,10 +125,13 @@ Public Class Starter
     End Sub
     Private Shared Sub TestSFTP()
         Dim ftp As New LibrasFTPDLL
-        Dim temp = "C:\temp\SFTPTEST\"
-        Dim username = "admin"
-        Dim password = ""
-        Dim hostname = "sftp://ftp.customer.example/upload/TestSFTP/"
+        ' The LIBRAS_SFTP_ variables point the smoke run at other folders and another server, such as
+        ' the test servers.
+        Dim source = If(Environment.GetEnvironmentVariable("LIBRAS_SFTP_SOURCE"), "C:\Temp\")
+        Dim temp = If(Environment.GetEnvironmentVariable("LIBRAS_SFTP_TEMP"), "C:\temp\SFTPTEST\")
+        Dim username = If(Environment.GetEnvironmentVariable("LIBRAS_SFTP_USER"), "admin")
+        Dim password = If(Environment.GetEnvironmentVariable("LIBRAS_SFTP_PASSWORD"), "")
+        Dim hostname = If(Environment.GetEnvironmentVariable("LIBRAS_SFTP_HOST"), "sftp://ftp.customer.example/upload/TestSFTP/")
         ' CreateDirectory also creates missing parent folders and does nothing if the folder
         ' already exists, so repeated runs don't fail here.
         IO.Directory.CreateDirectory(temp)
@@ -136,8 +139,8 @@ Public Class Starter
         ftp.Username(username)
         ftp.Password(password)
         ftp.Hostname(hostname)
-        ftp.ftpUpload("C:\Temp\BonOpenKasse.rsd", True, False, False)
-        ftp.ftpUpload("C:\temp\BestsellerLiBraS.csv", True, False, False)
+        ftp.ftpUpload(source & "BonOpenKasse.rsd", True, False, False)
+        ftp.ftpUpload(source & "BestsellerLiBraS.csv", True, False, False)
         ftp.ftpDownload(temp, "BonOpenKasse.rsd", True, False, False, False)
         ftp.ftpDownload(temp, "BestsellerLiBraS.csv", True, False, False, False)
         ftp.ftpDownload(temp, "ABC.txt", True, False, False, False)

@@ -1,0 +1,19 @@
+' Stand-in for Belletra.Basis.clsPushNotification: a small window with the text that closes itself.
+Public Class clsPushNotification
+    ''' <summary>
+    ''' Zeigt den Text für die angegebenen Sekunden an, ohne den Aufrufer zu blockieren.
+    ''' </summary>
+    Public Shared Sub showPushInfo(text As String, seconds As Integer)
+        Dim t As New Threading.Thread(
+            Sub()
+                Dim frm As New Form With {.Text = "Info", .TopMost = True, .ClientSize = New Size(320, 80), .FormBorderStyle = FormBorderStyle.FixedToolWindow}
+                frm.Controls.Add(New Label With {.Text = text, .Dock = DockStyle.Fill})
+                Dim tmr As New Timer With {.Interval = seconds * 1000}
+                AddHandler tmr.Tick, Sub() frm.Close()
+                tmr.Start()
+                Application.Run(frm)
+            End Sub)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+End Class

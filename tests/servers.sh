@@ -1,0 +1,36 @@
+#!/usr/bin/env bash
+# Installs what a clean machine lacks and starts, on loopback only, Xvfb, the FTP server (pyftpdlib)
+# and sshd with a config of its own. Source it: it exports the values of servers.env.
+here=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
+source "$here/servers.env"
+if ! command -v mono >/dev/null || ! command -v Xvfb >/dev/null || ! [ -x /usr/sbin/sshd ] || ! /usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null; then
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel libmono-system-windows-forms4.0-cil xvfb openssh-server python3-pyftpdlib >/dev/null
+fi
+pgrep -x Xvfb >/dev/null || { Xvfb "$DISPLAY" -nolisten tcp >/dev/null 2>&1 & }
+
+mkdir -p "$FTP_ROOT"
+pgrep -f "pyftpdlib -i 127.0.0.1 -p $FTP_PORT" >/dev/null ||
+  { /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p "$FTP_PORT" -u "$TEST_USER" -P "$TEST_PASSWORD" -d "$FTP_ROOT" -w >/tmp/libras-ftp.log 2>&1 & }
+
+id "$TEST_USER" >/dev/null 2>&1 || useradd -m -s /bin/bash "$TEST_USER"
+echo "$TEST_USER:$TEST_PASSWORD" | chpasswd
+install -d -o "$TEST_USER" "$SFTP_DIR"
+sshdir=/tmp/libras-sshd
+mkdir -p "$sshdir" /run/sshd
+[ -f "$sshdir/host_key" ] || ssh-keygen -q -t ed25519 -N '' -f "$sshdir/host_key"
+cat >"$sshdir/sshd_config" <<CONF
+ListenAddress 127.0.0.1
+Port $SSH_PORT
+HostKey $sshdir/host_key
+PidFile $sshdir/sshd.pid
+PasswordAuthentication yes
+KbdInteractiveAuthentication no
+UsePAM no
+Subsystem sftp internal-sftp
+CONF
+pgrep -f "sshd -f $sshdir/sshd_config" >/dev/null || /usr/sbin/sshd -f "$sshdir/sshd_config"
+
+for port in "$FTP_PORT" "$SSH_PORT"; do
+  for _ in $(seq 50); do (echo >"/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.2; done
+done
