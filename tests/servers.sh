@@ -7,7 +7,7 @@ if ! command -v mono >/dev/null || ! command -v Xvfb >/dev/null || ! [ -x /usr/s
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel libmono-system-windows-forms4.0-cil xvfb openssh-server python3-pyftpdlib >/dev/null
 fi
-pgrep -x Xvfb >/dev/null || { Xvfb "$DISPLAY" -nolisten tcp >/dev/null 2>&1 & }
+[ -e "/tmp/.X11-unix/X${DISPLAY#:}" ] || { Xvfb "$DISPLAY" -nolisten tcp >/dev/null 2>&1 & }
 
 mkdir -p "$FTP_ROOT"
 pgrep -f "pyftpdlib -i 127.0.0.1 -p $FTP_PORT" >/dev/null ||
@@ -34,3 +34,4 @@ pgrep -f "sshd -f $sshdir/sshd_config" >/dev/null || /usr/sbin/sshd -f "$sshdir/
 for port in "$FTP_PORT" "$SSH_PORT"; do
   for _ in $(seq 50); do (echo >"/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.2; done
 done
+for _ in $(seq 50); do [ -e "/tmp/.X11-unix/X${DISPLAY#:}" ] && break; sleep 0.2; done
