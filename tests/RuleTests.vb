@@ -30,8 +30,11 @@ Public Class RuleTests
         File.WriteAllText(local & "b.txt", "local copy")
         Assert.Equal(BaseResult.FAIL, site.Client.ftpDownload(local, "b.txt"))
         Assert.Equal("local copy", File.ReadAllText(local & "b.txt"))
-        Assert.Equal(BaseResult.FAIL, site.Client.ftpDownload(local, "..\a.txt"))
-        Assert.False(File.Exists(Path.Combine(local, "..", "a.txt")))
+        ' The server would serve this name from the folder above.
+        Dim outside = "../" & Guid.NewGuid().ToString("N") & ".txt"
+        File.WriteAllText(Path.Combine(site.Folder, outside), "outside")
+        Assert.Equal(BaseResult.FAIL, site.Client.ftpDownload(local, outside))
+        Assert.False(File.Exists(local & outside))
     End Sub
 
     <Fact>
