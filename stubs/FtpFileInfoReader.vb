@@ -1,5 +1,4 @@
 ' Stand-in for FtpFileInfo and FtpFileInfoReader of the surrounding application's base library.
-Imports System.Text.RegularExpressions
 
 Public Class FtpFileInfo
     Public Property FileName As String

@@ -1,5 +1,4 @@
 ' One test a job of ../shared/JOBS.md, through LibrasFTPDLL as a calling program uses it.
-Imports System.Globalization
 
 Public Class JobTests
 
