@@ -56,7 +56,7 @@ Public Class JobTests
         site.Seed("a.txt", "b.txt")
         Dim local = LocalFolder()
         Assert.Equal(BaseResult.OK, site.Client.ReceiveDirectory(local, True))
-        Assert.Equal({"a.txt", "b.txt"}, Directory.GetFiles(local).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.Equal({"a.txt", "b.txt"}, FileNames(local))
         Assert.Empty(site.Files())
     End Sub
 

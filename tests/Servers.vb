@@ -12,6 +12,11 @@ Public Module Servers
         Return folder
     End Function
 
+    ''' <summary>The names of the files in a folder, sorted.</summary>
+    Public Function FileNames(folder As String) As String()
+        Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+    End Function
+
     ''' <summary>A client set up as the calling program does it.</summary>
     Public Function Connect(url As String, Optional password As String = Nothing) As Global.LibrasFTPDLL.LibrasFTPDLL
         Dim client As New Global.LibrasFTPDLL.LibrasFTPDLL
@@ -50,6 +55,6 @@ Public Class Site
     End Sub
 
     Public Function Files() As String()
-        Return Directory.GetFiles(Folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+        Return FileNames(Folder)
     End Function
 End Class
