@@ -7,7 +7,12 @@ if ! command -v mono >/dev/null || ! command -v Xvfb >/dev/null || ! [ -x /usr/s
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel libmono-system-windows-forms4.0-cil xvfb openssh-server python3-pyftpdlib >/dev/null
 fi
-[ -e "/tmp/.X11-unix/X${DISPLAY#:}" ] || { Xvfb "$DISPLAY" -nolisten tcp >/dev/null 2>&1 & }
+# A socket and lock file left by an Xvfb that has ended (a stopped session) are removed first.
+xlock="/tmp/.X${DISPLAY#:}-lock"
+if ! { [ -f "$xlock" ] && kill -0 "$(tr -d ' ' <"$xlock")" 2>/dev/null; }; then
+  rm -f "$xlock" "/tmp/.X11-unix/X${DISPLAY#:}"
+  Xvfb "$DISPLAY" -nolisten tcp >/dev/null 2>&1 &
+fi
 
 mkdir -p "$FTP_ROOT"
 pgrep -f "pyftpdlib -i 127.0.0.1 -p $FTP_PORT" >/dev/null ||
