@@ -9,7 +9,7 @@ if ! command -v mono >/dev/null || ! command -v Xvfb >/dev/null || ! [ -x /usr/s
 fi
 # A socket and lock file left by an Xvfb that has ended (a stopped session) are removed first.
 xlock="/tmp/.X${DISPLAY#:}-lock"
-xpid=$(tr -d ' ' <"$xlock" 2>/dev/null)
+xpid=$(tr -d ' ' 2>/dev/null <"$xlock" || true)
 if ! ps -o stat=,comm= -p "${xpid:-1}" | grep -q '^[^Z].* Xvfb$'; then
   rm -f "$xlock" "/tmp/.X11-unix/X${DISPLAY#:}"
   Xvfb "$DISPLAY" -nolisten tcp >/dev/null 2>&1 &
