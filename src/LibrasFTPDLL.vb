@@ -603,8 +603,8 @@ Public Class LibrasFTPDLL
         Try
           ' A missing file is not an error here: size stays 0 and the call is logged as complete.
           ' So 0 covers a missing file, an empty file and a failed connect.
-          If sftp.Exists(uri.AbsolutePath) Then
-            size = sftp.GetAttributes(uri.AbsolutePath).Size
+          If sftp.Exists(uri.LocalPath) Then
+            size = sftp.GetAttributes(uri.LocalPath).Size
           End If
           writeLog("getFileSize vollständig", "Fehlerfrei", "SFTP_getFileSize", "Dateigröße: " & size.ToString & " Bytes", False)
           Return size
@@ -837,9 +837,9 @@ Public Class LibrasFTPDLL
       Using stream As Stream = File.OpenRead(UploadPath)
         ' An existing remote file of the same name is deleted first. A failing delete is ignored
         ' and the upload is still attempted.
-        If sftpclient.Exists(uri.AbsolutePath & Path.GetFileName(UploadPath)) Then
+        If sftpclient.Exists(uri.LocalPath & Path.GetFileName(UploadPath)) Then
           Try
-            sftpclient.DeleteFile(uri.AbsolutePath & Path.GetFileName(UploadPath))
+            sftpclient.DeleteFile(uri.LocalPath & Path.GetFileName(UploadPath))
           Catch rexc As Exception
 
           End Try
@@ -847,7 +847,7 @@ Public Class LibrasFTPDLL
         End If
         ' The remote path is the URL's path plus the local file name. For example, "/in/" and
         ' "C:\x\order.txt" give "/in/order.txt".
-        sftpclient.UploadFile(stream, uri.AbsolutePath & Path.GetFileName(UploadPath))
+        sftpclient.UploadFile(stream, uri.LocalPath & Path.GetFileName(UploadPath))
       End Using
       checkStatusBar(stbar, MitStatusbar)
       writeLog("Upload vollständig", "Fehlerfrei", "SFTP_Upload", "Quelldatei: " & UploadPath & " (Size: " & fs.Length & " Bytes)" & " - Zieldatei: " & uri.AbsoluteUri & Path.GetFileName(UploadPath), False)
@@ -1169,14 +1169,14 @@ Public Class LibrasFTPDLL
     Dim fstream As FileStream = Nothing
     Try
       ' A missing remote file is not an error: nothing is written and OK is returned.
-      If sftpClient.Exists(uri.AbsolutePath & Path.GetFileName(Dateiname)) Then
+      If sftpClient.Exists(uri.LocalPath & Path.GetFileName(Dateiname)) Then
         fstream = IO.File.OpenWrite(filePathname)
 
-        sftpClient.DownloadFile(uri.AbsolutePath & Path.GetFileName(Dateiname), fstream)
+        sftpClient.DownloadFile(uri.LocalPath & Path.GetFileName(Dateiname), fstream)
         ' DownloadFile returns only after the whole file is written, so the remote delete always
         ' follows a complete copy.
         If loeschen Then
-          sftpClient.Delete(uri.AbsolutePath & Path.GetFileName(Dateiname))
+          sftpClient.Delete(uri.LocalPath & Path.GetFileName(Dateiname))
         End If
       End If
       checkStatusBar(stbar, MitStatusbar)
@@ -1472,7 +1472,7 @@ Public Class LibrasFTPDLL
         Return files
       End If
       Try
-        Dim brokfiles As List(Of SftpFile) = sftpClient.ListDirectory(uri.AbsolutePath).ToList
+        Dim brokfiles As List(Of SftpFile) = sftpClient.ListDirectory(uri.LocalPath).ToList
 
         Dim gefilterteList As New List(Of SftpFile)
         For Each f As SftpFile In brokfiles
@@ -1510,7 +1510,7 @@ Public Class LibrasFTPDLL
         Return BaseResult.FAIL
       End If
       Try
-        Dim files As List(Of SftpFile) = sftpClient.ListDirectory(uri.AbsolutePath).ToList
+        Dim files As List(Of SftpFile) = sftpClient.ListDirectory(uri.LocalPath).ToList
         Dim gefilterteList As New List(Of SftpFile)
         For Each f As SftpFile In files
           If Not f.Name = "." And Not f.Name = ".." Then
@@ -1639,7 +1639,7 @@ Public Class LibrasFTPDLL
         Return BaseResult.FAIL
       End If
       Try
-        sftpLokal.DeleteFile(uri.AbsolutePath)
+        sftpLokal.DeleteFile(uri.LocalPath)
 
         writeLog("Loeschen vollständig", "Fehlerfrei", "SFTP_Loeschen", "Quelldatei: " & URL, False)
         Return BaseResult.OK
@@ -1807,12 +1807,12 @@ Public Class LibrasFTPDLL
         Try
 
           ' The rename runs only when the URL path itself exists on the server.
-          If sftpClient.Exists(uri.AbsolutePath) Then
+          If sftpClient.Exists(uri.LocalPath) Then
             ' An existing target is deleted first so the rename does not collide with it.
-            If sftpClient.Exists(uri.AbsolutePath & NewFileName) Then
-              sftpClient.Delete(uri.AbsolutePath & NewFileName)
+            If sftpClient.Exists(uri.LocalPath & NewFileName) Then
+              sftpClient.Delete(uri.LocalPath & NewFileName)
             End If
-            sftpClient.RenameFile(uri.AbsolutePath & OldFileName, uri.AbsolutePath & NewFileName)
+            sftpClient.RenameFile(uri.LocalPath & OldFileName, uri.LocalPath & NewFileName)
           End If
           writeLog("Rename vollständig", "Fehlerfrei", "SFTP_Rename", "Quelldatei: " & uri.AbsolutePath & OldFileName & " - Zieldatei: " & uri.AbsolutePath & NewFileName, False)
           Return BaseResult.OK

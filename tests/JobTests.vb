@@ -81,8 +81,8 @@ Public Class JobTests
     <Theory, InlineData("ftp"), InlineData("sftp")>
     Public Sub Delete_RemovesOneRemoteFile(protocol As String)
         Dim site As New Site(protocol)
-        site.Seed("a.txt", "b.txt")
-        Assert.True(site.Client.ftpLoeschen(site.Url & "a.txt"))
+        site.Seed("Bestellung 1.txt", "b.txt")
+        Assert.True(site.Client.ftpLoeschen(site.Url & "Bestellung 1.txt"))
         Assert.Equal({"b.txt"}, site.Files())
     End Sub
 
@@ -97,8 +97,9 @@ Public Class JobTests
     <Theory, InlineData("ftp"), InlineData("sftp")>
     Public Sub Size_GivesTheBytesOfARemoteFile(protocol As String)
         Dim site As New Site(protocol)
-        site.Seed("a.txt")
-        Assert.Equal(16L, site.Client.getFTPSize(site.Url & "a.txt", User, Pass))
+        site.Seed("Bücher 1.txt")
+        site.Client.setEncoding(enum_Encoding.UTF8)
+        Assert.Equal(24L, site.Client.getFTPSize(site.Url & "Bücher 1.txt", User, Pass))
     End Sub
 
     <Theory, InlineData("ftp"), InlineData("sftp")>
