@@ -1170,7 +1170,7 @@ Public Class LibrasFTPDLL
     Try
       ' A missing remote file is not an error: nothing is written and OK is returned.
       If sftpClient.Exists(uri.LocalPath & Path.GetFileName(Dateiname)) Then
-        fstream = IO.File.OpenWrite(filePathname)
+        fstream = IO.File.Create(filePathname)
 
         sftpClient.DownloadFile(uri.LocalPath & Path.GetFileName(Dateiname), fstream)
         ' DownloadFile returns only after the whole file is written, so the remote delete always

@@ -38,6 +38,16 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub SftpDownload_ReplacesALongerLocalFileWithExactlyTheServersBytes()
+        Dim site As New Site("sftp")
+        File.WriteAllText(Path.Combine(site.Folder, "bestand.csv"), "heute;9" & vbLf)
+        Dim local = LocalFolder()
+        File.WriteAllText(local & "bestand.csv", "gestern;1" & vbLf & "gestern;2" & vbLf & "gestern;3" & vbLf)
+        Assert.Equal(BaseResult.OK, site.Client.ftpDownload(local, "bestand.csv"))
+        Assert.Equal("heute;9" & vbLf, File.ReadAllText(local & "bestand.csv"))
+    End Sub
+
+    <Fact>
     Public Sub DownloadSpecified_FtpDropsTheStarWhileSftpMatchesItLiterally()
         Dim ftp As New Site("ftp")
         ftp.Seed("a#1.csv", "b.txt")
