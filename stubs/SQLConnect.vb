@@ -1,5 +1,5 @@
-' Stand-in for Belletra.Basis.Datenbank.SQLConnect: the application's SQL Server database is not here,
-' so the connection string is Nothing until a caller sets it.
+' Stand-in for Belletra.Basis.Datenbank.SQLConnect: the connection string of the application's SQL
+' Server database is Nothing until a caller sets it (the tests point it at stubs/SqlServer).
 Namespace Datenbank
     Public Class SQLConnect
         Public Shared Property ConnectionString As String

@@ -132,22 +132,31 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Log_WritesEachStepToTheLogFile()
+    Public Sub Log_WritesEachStepToTheLogFileAndTheDatabaseLog()
         Dim folder = LocalFolder()
         Dim key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\dordeRel-Buch\System\")
         key.SetValue("DatenMDB", folder & "daten.mdb")
         Dim client As New Global.LibrasFTPDLL.LibrasFTPDLL
         key.DeleteValue("DatenMDB")
-        client.writeLog("Fehler beim Upload", "IOException", "ftpUpload", "Platte voll")
-        Dim lines = File.ReadAllLines(folder & "LOG_FTPDLL_" & Environment.MachineName & ".log")
-        Assert.EndsWith(": In der Funktion ftpUpload() wurde eine IOException abgefangen (SessionID " & lines(0).Split(" "c).Last(), lines(0))
-        Assert.Equal({"Problem: Fehler beim Upload", "Ursache: Platte voll", ""}, lines.Skip(1))
+        Dim databaseLog = CatchDatabaseLog(Environment.GetEnvironmentVariable("SQL_PORT"))
+        Try
+            client.writeLog("Fehler beim Upload", "IOException", "ftpUpload", "Platte voll")
+            Dim lines = File.ReadAllLines(folder & "LOG_FTPDLL_" & Environment.MachineName & ".log")
+            Assert.EndsWith(": In der Funktion ftpUpload() wurde eine IOException abgefangen (SessionID " & lines(0).Split(" "c).Last(), lines(0))
+            Assert.Equal({"Problem: Fehler beim Upload", "Ursache: Platte voll", ""}, lines.Skip(1))
+            Assert.Matches("^Alert LibrasFTPDLL_Zugriff: " & Environment.MachineName & " - .* : In der Funktion ftpUpload\(\) wurde eine IOException abgefangen \(SessionID .*\) - Problem: Fehler beim Upload - Ursache: Platte voll\r?\n$", databaseLog.ToString())
 
-        client.setLogDirectory(folder & "other.log")
-        client.ftpUpload(folder & "missing.txt")
-        lines = File.ReadAllLines(folder & "other.log")
-        Assert.Contains(": Die Funktion ftpUpload() wurde gestartet (SessionID ", lines(0))
-        Assert.Equal("Status: Upload abgebrochen", lines(1))
+            client.setLogDirectory(folder & "other.log")
+            client.ftpUpload(folder & "missing.txt")
+            lines = File.ReadAllLines(folder & "other.log")
+            Assert.Contains(": Die Funktion ftpUpload() wurde gestartet (SessionID ", lines(0))
+            Assert.Equal("Status: Upload abgebrochen", lines(1))
+
+            client.writeLog("Upload vollständig", "Fehlerfrei", "ftpUpload", "Zieldatei: order.txt", False)
+            Assert.Matches("\nInfo LibrasFTPDLL_Zugriff: " & Environment.MachineName & " - .* : Die Funktion ftpUpload\(\) wurde ohne Fehler beendet\. .* - Status: Upload vollständig - Beschreibung: Zieldatei: order.txt\r?\n$", databaseLog.ToString())
+        Finally
+            EndDatabaseLog()
+        End Try
     End Sub
 
     <Fact>

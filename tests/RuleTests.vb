@@ -78,6 +78,25 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub Log_WithoutADatabaseWritesOnlyTheLogFile()
+        Dim unused As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        unused.Start()
+        Dim port = CType(unused.LocalEndpoint, Net.IPEndPoint).Port
+        unused.Stop()
+        Dim databaseLog = CatchDatabaseLog(port.ToString())
+        Try
+            Dim client As New Global.LibrasFTPDLL.LibrasFTPDLL
+            Dim logFile = LocalFolder() & "ftp.log"
+            client.setLogDirectory(logFile)
+            client.writeLog("Fehler beim Upload", "IOException", "ftpUpload", "Platte voll")
+            Assert.Equal("Problem: Fehler beim Upload", File.ReadAllLines(logFile)(1))
+            Assert.Empty(databaseLog.ToString())
+        Finally
+            EndDatabaseLog()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WrongPassword_FailsAndTellsTheUserOfTheRefusedFtpLogin()
         Dim site As New Site("ftp")
         Dim local = LocalFolder() & "order.txt"

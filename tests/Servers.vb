@@ -17,6 +17,19 @@ Public Module Servers
         Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
     End Function
 
+    ''' <summary>Points the database log at the SQL Server on this port and catches what reaches Logging.</summary>
+    Public Function CatchDatabaseLog(port As String) As StringWriter
+        Belletra.Basis.Datenbank.SQLConnect.ConnectionString = "Data Source=127.0.0.1," & port & ";User ID=" & User & ";Password=" & Pass
+        Dim caught As New StringWriter
+        Trace.Listeners.Add(New TextWriterTraceListener(caught, "database log"))
+        Return caught
+    End Function
+
+    Public Sub EndDatabaseLog()
+        Trace.Listeners.Remove("database log")
+        Belletra.Basis.Datenbank.SQLConnect.ConnectionString = Nothing
+    End Sub
+
     ''' <summary>A client set up as the calling program does it.</summary>
     Public Function Connect(url As String, Optional password As String = Nothing) As Global.LibrasFTPDLL.LibrasFTPDLL
         Dim client As New Global.LibrasFTPDLL.LibrasFTPDLL

@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
-# Installs what a clean machine lacks and starts, on loopback only, Xvfb, the FTP server (pyftpdlib)
-# and sshd with a config of its own. Source it: it exports the values of servers.env.
+# Installs what a clean machine lacks and starts, on loopback only, Xvfb, the FTP server (pyftpdlib),
+# sshd with a config of its own and the SQL Server stand-in of stubs/SqlServer. Source it: it
+# exports the values of servers.env.
 here=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
 source "$here/servers.env"
 if ! command -v mono >/dev/null || ! command -v Xvfb >/dev/null || ! [ -x /usr/sbin/sshd ] || ! /usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null; then
@@ -37,7 +38,11 @@ Subsystem sftp internal-sftp
 CONF
 pgrep -f "sshd -f $sshdir/sshd_config" >/dev/null || /usr/sbin/sshd -f "$sshdir/sshd_config"
 
-for port in "$FTP_PORT" "$SSH_PORT"; do
+sqlserver="$here/../stubs/SqlServer"
+dotnet build "$sqlserver" -v q -nologo >/dev/null
+pgrep -f "SqlServer.exe $SQL_PORT" >/dev/null || { mono "$sqlserver/bin/Debug/net48/SqlServer.exe" "$SQL_PORT" >/tmp/libras-sql.log 2>&1 & }
+
+for port in "$FTP_PORT" "$SSH_PORT" "$SQL_PORT"; do
   for _ in $(seq 50); do (echo >"/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.2; done
 done
 for _ in $(seq 50); do [ -e "/tmp/.X11-unix/X${DISPLAY#:}" ] && break; sleep 0.2; done
