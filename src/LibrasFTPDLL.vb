@@ -174,8 +174,8 @@ Public Class LibrasFTPDLL
         Return liste
       End If
     Catch ex As WebException
-      Dim FTPStatusCode As String = Convert.ToString(CType(ex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(ex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse)?.StatusDescription
       If FTPStatusCode.Contains("150") Then
         Return liste
       Else
@@ -245,8 +245,8 @@ Public Class LibrasFTPDLL
         Return BaseResult.OK
       End If
     Catch ex As WebException
-      Dim FTPStatusCode As String = Convert.ToString(CType(ex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(ex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse)?.StatusDescription
       If FTPStatusCode.Contains("150") Then
         Return BaseResult.OK
       Else
@@ -386,8 +386,8 @@ Public Class LibrasFTPDLL
         Return True
       End If
     Catch ex As WebException
-      Dim FTPStatusCode As String = Convert.ToString(CType(ex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(ex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse)?.StatusDescription
       If FTPStatusCode.Contains("150") Then
         Return False
       Else
@@ -753,12 +753,13 @@ Public Class LibrasFTPDLL
       checkStatusBar(stbar, MitStatusbar)
       Return UploadResult.Timeout
     Catch wex As WebException
-      If CType(wex.Response, FtpWebResponse).StatusCode = System.Net.FtpStatusCode.NotLoggedIn Then
+      If CType(wex.Response, FtpWebResponse)?.StatusCode = System.Net.FtpStatusCode.NotLoggedIn Then
         clsPushNotification.showPushInfo("Anmeldung am FTP Server fehlgeschlagen. Bitte Zugangsdaten überprüfen!", 10)
       End If
-
-			Dim FTPStatusCode As String = Convert.ToString(CType(wex.Response, FtpWebResponse).StatusCode)
-			Dim FTPStatusDescription As String = CType(wex.Response, FtpWebResponse).StatusDescription
+      ' When no server answered (no Response), the code is 0 and the description Nothing; both are
+      ' filled from the exception below.
+			Dim FTPStatusCode As String = Convert.ToString(If(CType(wex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+			Dim FTPStatusDescription As String = CType(wex.Response, FtpWebResponse)?.StatusDescription
 
 			closeRepStream(repStream)
 			closeFileStream(readFile)
@@ -1111,11 +1112,11 @@ Public Class LibrasFTPDLL
         Return BaseResult.FAIL
       End If
     Catch wex As WebException
-      If CType(wex.Response, FtpWebResponse).StatusCode = System.Net.FtpStatusCode.NotLoggedIn Then
+      If CType(wex.Response, FtpWebResponse)?.StatusCode = System.Net.FtpStatusCode.NotLoggedIn Then
         clsPushNotification.showPushInfo("Anmeldung am FTP Server fehlgeschlagen. Bitte Zugangsdaten überprüfen!", 10)
       End If
-      Dim FTPStatusCode As String = Convert.ToString(CType(wex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(wex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(wex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(wex.Response, FtpWebResponse)?.StatusDescription
       checkStatusBar(stbar, MitStatusbar)
 
       If FTPStatusCode = "500" And forceBinaryMode Then
@@ -1163,6 +1164,7 @@ Public Class LibrasFTPDLL
     End If
 
     If Not SFTP_Connect(sftpClient) Then
+      checkStatusBar(stbar, MitStatusbar)
       Return BaseResult.FAIL
     End If
 
@@ -1251,6 +1253,7 @@ Public Class LibrasFTPDLL
           ' deleted on the server if Loeschen is set, stay as they are. Each file is fetched
           ' without keep-alive, whatever VerbindungHalten says.
           If ftpDownload(DownloadPath, line, , Loeschen, False) = BaseResult.FAIL Then
+            dwnStream.Close()
             Return BaseResult.FAIL
           End If
           line = dwnStream.ReadLine
@@ -1267,8 +1270,8 @@ Public Class LibrasFTPDLL
         Return BaseResult.FAIL
       End If
     Catch ex As WebException
-      Dim FTPStatusCode As String = Convert.ToString(CType(ex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(ex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse)?.StatusDescription
       If FTPStatusCode.Contains("150") Then
         Return BaseResult.OK
       Else
@@ -1337,8 +1340,8 @@ Public Class LibrasFTPDLL
         Return BaseResult.FAIL
       End If
     Catch ex As WebException
-      Dim FTPStatusCode As String = Convert.ToString(CType(ex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(ex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse)?.StatusDescription
       If FTPStatusCode.Contains("150") Then
         Return BaseResult.OK
       Else
@@ -1415,6 +1418,7 @@ Public Class LibrasFTPDLL
 						End If
 						' Each file gets its own status bar, and the first failure stops the loop.
 						If ftpDownload(DownloadPath, line, True, Loeschen, VerbindungHalten) = BaseResult.FAIL Then
+							dwnStream.Close()
 							Return BaseResult.FAIL
 						End If
 					End If
@@ -1431,8 +1435,8 @@ Public Class LibrasFTPDLL
         Return BaseResult.FAIL
       End If
     Catch ex As WebException
-      Dim FTPStatusCode As String = Convert.ToString(CType(ex.Response, FtpWebResponse).StatusCode)
-      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse).StatusDescription
+      Dim FTPStatusCode As String = Convert.ToString(If(CType(ex.Response, FtpWebResponse)?.StatusCode, System.Net.FtpStatusCode.Undefined))
+      Dim FTPStatusDescription As String = CType(ex.Response, FtpWebResponse)?.StatusDescription
       If FTPStatusCode.Contains("150") Then
         Return BaseResult.OK
       Else
@@ -1577,6 +1581,7 @@ Public Class LibrasFTPDLL
           Return False
         End If
         oldFileSize = ftpRes.StatusCode
+        ftpRes.Close()
         ' A successful delete resets the failure counter shared by this instance.
         DeleteFailCounter = 0
         writeLog("Löschen erfolgreich", "Fehlerfrei", "ftpLoeschen", String.Format("gelöschte Datei: {0}", URL), False, True)
@@ -1667,11 +1672,12 @@ Public Class LibrasFTPDLL
 
   <ComVisible(True)>
   Public Function zipDatei(Filepath As String, CustomerName As String) As Short
+    Dim Fine As System.IO.FileStream = Nothing
     Try
 
       Dim fs As New System.IO.FileInfo(Filepath)
 
-      Dim Fine As System.IO.FileStream = IO.File.OpenRead(Filepath)
+      Fine = IO.File.OpenRead(Filepath)
 
       ' Expects a short date in the form dd.MM.yyyy and reorders it to yyyyMMdd. With another
       ' separator, Split returns one part, Temp(2) throws and 0 is returned.
@@ -1706,6 +1712,8 @@ Public Class LibrasFTPDLL
     Catch ex As Exception
       writeLog("Fehler beim packen", "Exception", "unzipDatei", ex.Message)
       Return 0
+    Finally
+      closeFileStream(Fine)
     End Try
   End Function
 
@@ -1773,6 +1781,7 @@ Public Class LibrasFTPDLL
         ftpRename.UsePassive = True
         ftpRename.Proxy = Nothing
         Dim ftpRes As FtpWebResponse = ftpRename.GetResponse
+        ftpRes.Close()
       End If
     Catch ex As Exception
 

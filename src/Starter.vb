@@ -44,7 +44,7 @@ Public Class Starter
 
         ftp.ftpUpload("C:\TEMP\test.7z", True, False, False)
         ftp.Rename("test.7z", "test.Dat")
-        ftp.ftpDownload("C:\temp\", "test.dat", True, False, False, True)
+        ftp.ftpDownload("C:\temp\", "test.Dat", True, False, False, True)
         ' This runs after the download so the renamed file is fetched before the remote directory
         ' is emptied.
         ftp.KillAllFiles(False)

@@ -76,10 +76,11 @@ Public Class Statusbar
             Return m_MaxValue
         End Get
         Set(ByVal value As Long)
+            ' A new total clears any earlier cancel request; the same total set again, as RefreshUI
+            ' does, keeps it.
+            If value <> m_MaxValue Then m_CancelUpload = False
             m_MaxValue = value
             Try
-                ' Setting a new total clears any earlier cancel request.
-                m_CancelUpload = False
                 If (CInt(value / 1024) > Integer.MaxValue) Then
                     ProgressBar1.Invoke(Sub() ProgressBar1.Visible = False)
 
@@ -153,7 +154,7 @@ Public Class Statusbar
                                           End Sub)
 
                     'GESCHWINDIGKEIT BERECHNUNG
-                    Dim Speed As Double = CurrentValue / (DateDiff(DateInterval.Second, m_StartDate, Now)) / 1024
+                    Dim Speed As Double = CurrentValue / Math.Max(1, DateDiff(DateInterval.Second, m_StartDate, Now)) / 1024
                     Dim SpeedText As String
                     ' Speed is in KiB per second. Above 1024 it is shown in MB, for example 2048
                     ' becomes "(2 MB/S)".

@@ -111,4 +111,17 @@ Public Class RuleTests
 
         Assert.False(Connect(New Site("sftp").Url, "wrong").simpleConnectionTest())
     End Sub
+
+    <Fact>
+    Public Sub Statusbar_KeepsAConfirmedCancelThroughLaterRefreshes()
+        Using bar As New Statusbar("Datei: big.7z")
+            bar.Show()
+            bar.MaxValue = 10 * 1024 * 1024
+            ' What the cancel button sets once the user confirms.
+            GetType(Statusbar).GetField("m_CancelUpload", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(bar, True)
+            Threading.Thread.Sleep(150)
+            bar.CurrentValue = 5 * 1024 * 1024
+            Assert.True(bar.CancelUpload)
+        End Using
+    End Sub
 End Class
