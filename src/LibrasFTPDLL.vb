@@ -503,7 +503,7 @@ Public Class LibrasFTPDLL
   Private Function getFTPSizeViaDirectorListing(URL As String, user As String, pass As String, Optional VerbindungHalten As Boolean = False) As Long
     Dim uri As New Uri(checkURL(URL))
     Dim size As Long = 0
-    Dim debug As Object = Path.GetFileName(URL)
+    Dim fileName As String = Path.GetFileName(URL)
 
     ' The SFTP path reports 0, not -1, when the size cannot be found.
     If Me.FTP_ProtokollTyp = ProtokollType.sftp Then
@@ -545,7 +545,7 @@ Public Class LibrasFTPDLL
 
       If ftpLst IsNot Nothing Then
         For Each fil In ftpLst
-          If fil.FileName = debug Then
+          If fil.FileName = fileName Then
             size = fil.FileSize
             Exit For
           End If
@@ -1476,17 +1476,17 @@ Public Class LibrasFTPDLL
         Return files
       End If
       Try
-        Dim brokfiles As List(Of SftpFile) = sftpClient.ListDirectory(uri.LocalPath).ToList
+        Dim entries As List(Of SftpFile) = sftpClient.ListDirectory(uri.LocalPath).ToList
 
         Dim gefilterteList As New List(Of SftpFile)
-        For Each f As SftpFile In brokfiles
+        For Each f As SftpFile In entries
           ' Only "." and ".." are skipped, so subfolder names are listed along with files.
           If Not f.Name = "." And Not f.Name = ".." Then
             files.Add(f.Name)
           End If
 
         Next
-        writeLog("SFTP_Verzeichnisliste vollständig", "Fehlerfrei", "SFTP_Verzeichnisliste", String.Format("Anzahl heruntergeladener Dateien {0}/{1}", gefilterteList.Count.ToString, brokfiles.Count.ToString), False)
+        writeLog("SFTP_Verzeichnisliste vollständig", "Fehlerfrei", "SFTP_Verzeichnisliste", String.Format("Anzahl heruntergeladener Dateien {0}/{1}", gefilterteList.Count.ToString, entries.Count.ToString), False)
       Catch sex As Net.Sockets.SocketException
         writeLog("Server Fehler", "SocketException", "SFTP_Verzeichnisliste", "SocketException beim Download." & vbNewLine & sex.Message)
       Catch ex As Exception

@@ -1,4 +1,4 @@
-' One test a job of ../shared/JOBS.md, through LibrasFTPDLL as a calling program uses it.
+' One test for each task of the library, through LibrasFTPDLL as a calling program uses it.
 
 Public Class JobTests
 
