@@ -139,10 +139,10 @@ Public Class LibrasFTPDLL
     ' without a log entry.
     Dim URL As New System.Uri(getURL)
     Dim liste As New List(Of String)
-    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
     Try
       If URL.Scheme = Uri.UriSchemeFtp Then
-        ftpList = WebRequest.Create(URL.AbsoluteUri.ToString)
+        ftpList = WebRequest.Create(URL.AbsoluteUri)
         ftpList.Credentials = New NetworkCredential(getUsername, getPass)
         ftpList.KeepAlive = False
         ftpList.UseBinary = True
@@ -213,10 +213,10 @@ Public Class LibrasFTPDLL
     Dim ftpRes As FtpWebResponse
     Dim dwnStream As StreamReader = Nothing
     Dim URL As New System.Uri(getURL)
-    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
     Try
       If URL.Scheme = Uri.UriSchemeFtp Then
-        ftpList = WebRequest.Create(URL.AbsoluteUri.ToString)
+        ftpList = WebRequest.Create(URL.AbsoluteUri)
         ftpList.Credentials = New NetworkCredential(getUsername, getPass)
         ftpList.KeepAlive = VerbindungHalten
         ftpList.UseBinary = True
@@ -359,12 +359,12 @@ Public Class LibrasFTPDLL
     Dim URL As New System.Uri(getURL)
     Dim dwnStream As StreamReader = Nothing
 
-    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
     Try
       ' For another scheme the Try ends without a Return, so the function yields False, the
       ' Boolean default.
       If URL.Scheme = Uri.UriSchemeFtp Then
-        ftpList = WebRequest.Create(URL.AbsoluteUri.ToString)
+        ftpList = WebRequest.Create(URL.AbsoluteUri)
         ftpList.Credentials = New NetworkCredential(getUsername, getPass)
         ftpList.KeepAlive = False
         ftpList.UseBinary = True
@@ -410,7 +410,6 @@ Public Class LibrasFTPDLL
         closeRepStream(dwnStream.BaseStream)
       End If
       Return False
-    Finally
     End Try
   End Function
 
@@ -442,10 +441,10 @@ Public Class LibrasFTPDLL
 
     writeLog("FTP Dateigröße wird ermittelt", "Fehlerfrei", "getFTPSize", "Datei: " & URL, False, True)
 
-    webPer.AddPermission(NetworkAccess.Connect, uri.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, uri.AbsoluteUri)
 
     Try
-      ftpSize = WebRequest.Create(uri.AbsoluteUri.ToString)
+      ftpSize = WebRequest.Create(uri.AbsoluteUri)
       ftpSize.Credentials = New NetworkCredential(getUsername, getPass)
       ftpSize.KeepAlive = VerbindungHalten
       ftpSize.UseBinary = True
@@ -515,10 +514,10 @@ Public Class LibrasFTPDLL
 
     writeLog("FTP Dateigröße wird ermittelt", "Fehlerfrei", "getFTPSize", "Datei: " & URL, False, True)
 
-    webPer.AddPermission(NetworkAccess.Connect, uri.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, uri.AbsoluteUri)
 
     Try
-      ftpSizeViaDirListing = WebRequest.Create(uri.AbsoluteUri.ToString)
+      ftpSizeViaDirListing = WebRequest.Create(uri.AbsoluteUri)
       ftpSizeViaDirListing.Credentials = New NetworkCredential(getUsername, getPass)
       ftpSizeViaDirListing.KeepAlive = VerbindungHalten
       ftpSizeViaDirListing.UseBinary = True
@@ -654,8 +653,6 @@ Public Class LibrasFTPDLL
     ' DefaultCachePolicy is static. This setting therefore applies to every FtpWebRequest in the
     ' process, not just this upload.
     FtpWebRequest.DefaultCachePolicy = New System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.NoCacheNoStore)
-    Dim today As Date
-    today = Date.Today
 
     ' TypeName of Nothing is "Nothing", never an empty string. This test therefore passes whenever
     ' MitStatusbar is True, and the same holds for every repeat of it below.
@@ -666,12 +663,12 @@ Public Class LibrasFTPDLL
       stbar.ShowThreaded()
     End If
 
-    webPer.AddPermission(NetworkAccess.Connect, uri.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, uri.AbsoluteUri)
     Try
       If uri.Scheme = System.Uri.UriSchemeFtp Then
         ' The remote name is the local file name appended to the base URL. checkURL ends that URL
         ' with "/" for folder URLs.
-        ftpUp = WebRequest.Create(uri.AbsoluteUri.ToString & fs.Name)
+        ftpUp = WebRequest.Create(uri.AbsoluteUri & fs.Name)
         ftpUp.UsePassive = True
         ftpUp.Credentials = New NetworkCredential(getUsername, getPass)
         ftpUp.KeepAlive = VerbindungHalten
@@ -726,7 +723,7 @@ Public Class LibrasFTPDLL
             writeLog("Upload abgebrochen", "Fehlerfrei", "ftpUpload", "Der Upload-Vorgang wurde abgebrochen", False)
             ' After a cancel, the partial remote file is deleted so that no incomplete file stays
             ' on the server.
-            ftpLoeschen(uri.AbsoluteUri.ToString & fs.Name)
+            ftpLoeschen(uri.AbsoluteUri & fs.Name)
             Return UploadResult.Canceled
           End If
         End If
@@ -743,7 +740,6 @@ Public Class LibrasFTPDLL
     Catch ex As TimeoutException
       closeRepStream(repStream)
       closeFileStream(readFile)
-      Dim status As String = ex.Message
       ' For automatic order sends, the user is told to check with the supplier, since after a
       ' timeout it is unknown whether the file arrived.
       If AutoBest Then
@@ -1225,12 +1221,11 @@ Public Class LibrasFTPDLL
     Dim ftpRes As FtpWebResponse
     Dim dwnStream As StreamReader = Nothing
     Dim URL As New Uri(getURL)
-    Dim ftpURL2 As String = URL.AbsoluteUri.ToString
 
-    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
     Try
       If URL.Scheme = Uri.UriSchemeFtp Then
-        ftpList = WebRequest.Create(ftpURL2)
+        ftpList = WebRequest.Create(URL.AbsoluteUri)
         ftpList.Credentials = New NetworkCredential(getUsername, getPass)
         ftpList.KeepAlive = VerbindungHalten
         ftpList.UseBinary = True
@@ -1306,13 +1301,12 @@ Public Class LibrasFTPDLL
     Dim dwnStream As StreamReader = Nothing
 
     Dim URL As New Uri(getURL)
-    Dim ftpURL2 As String = URL.AbsoluteUri.ToString
 
-    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
     Try
       ' For an sftp URL this test fails and FAIL is returned without deleting anything.
       If URL.Scheme = Uri.UriSchemeFtp Then
-        ftpList = WebRequest.Create(ftpURL2)
+        ftpList = WebRequest.Create(URL.AbsoluteUri)
         ftpList.Credentials = New NetworkCredential(getUsername, getPass)
         ftpList.KeepAlive = VerbindungHalten
         ftpList.UseBinary = True
@@ -1385,17 +1379,16 @@ Public Class LibrasFTPDLL
     Dim ftpRes As FtpWebResponse
 
     Dim URL As New Uri(getURL)
-    Dim ftpURL2 As String = URL.AbsoluteUri.ToString
     ' Replace removes every "*", and the rest is matched as a substring. "*.txt" finds every name
     ' containing ".txt", and "*" alone matches all names.
-    Dim search As Object = Replace(suchbegriff, "*", "", 1)
+    Dim search As String = Replace(suchbegriff, "*", "", 1)
     Dim dwnStream As StreamReader = Nothing
 
-		webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+		webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
 		Try
 			If URL.Scheme = Uri.UriSchemeFtp Then
 				FtpWebRequest.DefaultCachePolicy = New System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.NoCacheNoStore)
-				ftpList = WebRequest.Create(ftpURL2)
+				ftpList = WebRequest.Create(URL.AbsoluteUri)
 				ftpList.Credentials = New NetworkCredential(getUsername, getPass)
 				ftpList.KeepAlive = VerbindungHalten
 				ftpList.UseBinary = True
@@ -1470,9 +1463,8 @@ Public Class LibrasFTPDLL
     Dim uri As New Uri(getURL)
     Dim files As New List(Of String)
     Using sftpClient As New SftpClient(uri.Host, UriGetSshPort(uri), getUsername, getPass)
-      Dim sftp As SftpClient = sftpClient
       ' On a failed connect the empty list is returned.
-      If Not SFTP_Connect(sftp) Then
+      If Not SFTP_Connect(sftpClient) Then
         Return files
       End If
       Try
@@ -1509,8 +1501,7 @@ Public Class LibrasFTPDLL
     Dim uri As New Uri(getURL)
 
     Using sftpClient As New SftpClient(uri.Host, UriGetSshPort(uri), getUsername, getPass)
-      Dim sftp As SftpClient = sftpClient
-      If Not SFTP_Connect(sftp) Then
+      If Not SFTP_Connect(sftpClient) Then
         Return BaseResult.FAIL
       End If
       Try
@@ -1522,10 +1513,9 @@ Public Class LibrasFTPDLL
             ' everything; otherwise the term is a literal substring, so "*.txt" matches only names
             ' containing "*.txt".
             If f.Name.Contains(suchbegriff) Or suchbegriff = "" Or suchbegriff = "*" Then
-              sftp = sftpClient
               ' One client serves all files. A failed file does not stop the loop, and OK is
               ' returned with the number of successes written to the log.
-              If SFTP_Download(DownloadPath, f.Name, True, Loeschen, sftp) = BaseResult.OK Then
+              If SFTP_Download(DownloadPath, f.Name, True, Loeschen, sftpClient) = BaseResult.OK Then
                 gefilterteList.Add(f)
               End If
             End If
@@ -1556,7 +1546,6 @@ Public Class LibrasFTPDLL
       Return CBool(SFTP_Loeschen(URL))
     End If
 
-    Dim oldFileSize As Long
     Dim ftpRes As FtpWebResponse
     ' The scheme is checked on the stored host URL, while the DELE command goes to the URL
     ' argument.
@@ -1576,11 +1565,9 @@ Public Class LibrasFTPDLL
 
         'I got an System.ObjectDisposedException (here: Response destroyed) - I will try to catch this
         If Err.Number Then
-          oldFileSize = Err.Number
           writeLog("Fehler beim löschen", "Ausnahme", "ftpLoeschen", Err.Description)
           Return False
         End If
-        oldFileSize = ftpRes.StatusCode
         ftpRes.Close()
         ' A successful delete resets the failure counter shared by this instance.
         DeleteFailCounter = 0
@@ -1682,7 +1669,7 @@ Public Class LibrasFTPDLL
       ' Expects a short date in the form dd.MM.yyyy and reorders it to yyyyMMdd. With another
       ' separator, Split returns one part, Temp(2) throws and 0 is returned.
       Dim datestamp As String = System.DateTime.Today.ToShortDateString
-      Dim Temp() As String = datestamp.Split(CChar("."))
+      Dim Temp() As String = datestamp.Split("."c)
       datestamp = Temp(2) & Temp(1) & Temp(0)
 
       ' The archive is created in the current working directory, not next to Filepath.
@@ -1771,7 +1758,7 @@ Public Class LibrasFTPDLL
     End If
 
     Dim URL As New Uri(getURL & OldFileName)
-    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri.ToString)
+    webPer.AddPermission(NetworkAccess.Connect, URL.AbsoluteUri)
     Try
       If URL.Scheme = Uri.UriSchemeFtp Then
         ftpRename = WebRequest.Create(URL)
@@ -1809,8 +1796,7 @@ Public Class LibrasFTPDLL
     Try
 
       Using sftpClient As New SftpClient(uri.Host, UriGetSshPort(uri), getUsername, getPass)
-        Dim sftp As SftpClient = sftpClient
-        If Not SFTP_Connect(sftp) Then
+        If Not SFTP_Connect(sftpClient) Then
           Return BaseResult.FAIL
         End If
         Try
@@ -2205,7 +2191,7 @@ Public Class LibrasFTPDLL
     Dim nams As System.Reflection.AssemblyName
     nams = System.Reflection.Assembly.GetExecutingAssembly.GetName
 
-    MsgBox("Version: " & nams.Version.ToString & vbNewLine & "Pfad: " & [GetType]().Assembly.Location.ToString)
+    MsgBox("Version: " & nams.Version.ToString & vbNewLine & "Pfad: " & [GetType]().Assembly.Location)
   End Sub
 
   ''' <summary>
@@ -2238,25 +2224,18 @@ Public Class LibrasFTPDLL
     Select Case eEncoding
       Case enum_Encoding.ASCII
         objEncoding = System.Text.Encoding.ASCII
-        Exit Select
       Case enum_Encoding.UNICODE
         objEncoding = System.Text.Encoding.Unicode
-        Exit Select
       Case enum_Encoding.BIGENDIANUNICODE
         objEncoding = System.Text.Encoding.BigEndianUnicode
-        Exit Select
       Case enum_Encoding.UTF32
         objEncoding = System.Text.Encoding.UTF32
-        Exit Select
       Case enum_Encoding.UTF7
         objEncoding = System.Text.Encoding.UTF7
-        Exit Select
       Case enum_Encoding.UTF8
         objEncoding = System.Text.Encoding.UTF8
-        Exit Select
       Case Else
         objEncoding = System.Text.Encoding.UTF7
-        Exit Select
     End Select
   End Sub
 
